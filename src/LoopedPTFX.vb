@@ -119,6 +119,7 @@ Public Class LoopedPTFX
 
     Public Sub SetColor(rgbColor As Color, alpha As Single)
         [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, Handle, rgbColor.R, rgbColor.G, rgbColor.B, False)
+        [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, Handle, alpha)
     End Sub
 
     Public Sub Remove()
