@@ -8,6 +8,7 @@ Public Class Script
 
     Public Shared Sub Wait(ms As Integer)
     End Sub
+
     ' Runs the scripts in args(0), a frame per input line, whose words say what the player does.
     Public Shared Sub Main(args As String())
         Dim scripts = Reflection.Assembly.LoadFrom(args(0)).GetTypes().Where(Function(t) t.IsSubclassOf(GetType(Script))).Select(Function(t) Activator.CreateInstance(t)).ToList()
@@ -25,27 +26,36 @@ Public Class Script
         Next
     End Sub
 End Class
+
 Public NotInheritable Class Game
     Friend Shared m_Words As String() = {}
+
     Public Shared ReadOnly Property Player As New Player()
+
     Public Shared Function IsControlPressed(index As Integer, control As Control) As Boolean
         Return m_Words.Contains(control.ToString())
     End Function
 End Class
+
 Public Class Player
     Public ReadOnly Property Character As New Ped()
 End Class
+
 Public Class Ped
     Public Property CurrentVehicle As Vehicle
 End Class
+
 Public Class Entity
 End Class
+
 Public Class Vehicle
     Inherits Entity
 End Class
+
 Public Enum Bone
     Root
 End Enum
+
 Public Enum Control
     Sprint
 End Enum
@@ -85,6 +95,7 @@ Namespace Native
         Public Shared Sub [Call](native As Hash, ParamArray args As Object())
             [Call](Of Object)(native, args)
         End Sub
+
         Public Shared Function [Call](Of T)(native As Hash, ParamArray args As Object()) As T
             Dim result As Object = Nothing
             Console.WriteLine(native.ToString() & " " & String.Join(", ", args))
