@@ -118,7 +118,7 @@ Public Class LoopedPTFX
     End Sub
 
     Public Sub SetColor(rgbColor As Color, alpha As Single)
-        [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, Handle, rgbColor.R, rgbColor.G, rgbColor.B, False)
+        [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, Handle, rgbColor.R / 255.0F, rgbColor.G / 255.0F, rgbColor.B / 255.0F, False)
         [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, Handle, alpha)
     End Sub
 

@@ -51,8 +51,8 @@ Public Class RealisticNitroTests
     <Fact>
     Public Sub SetColorSendsColourAndAlpha()
         m_FX.Start(Vector3.Zero, 1)
-        Dim output As String = Calls(Sub() m_FX.SetColor(Color.FromArgb(10, 20, 30), 0.5F))
-        Assert.Contains($"_COLOUR {m_FX.Handle}, 10, 20, 30, False", output)
+        Dim output As String = Calls(Sub() m_FX.SetColor(Color.FromArgb(255, 0, 51), 0.5F))
+        Assert.Contains($"_COLOUR {m_FX.Handle}, 1, 0, 0.2, False", output)
         Assert.Contains($"_ALPHA {m_FX.Handle}, 0.5", output)
     End Sub
 
