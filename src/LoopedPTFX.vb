@@ -66,8 +66,6 @@ Public Class LoopedPTFX
     End Property
 
     Public Sub New(assetName As String, fxName As String, bone As String)
-        MyBase.New()
-
         Handle = - 1
         Me.AssetName = assetName
         Me.FXName = fxName
