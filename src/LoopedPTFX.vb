@@ -52,7 +52,7 @@ Public Class LoopedPTFX
     Public ReadOnly Property Exists As Boolean
         Get
             ' With a cleared handle, the game is not queried and the result is false.
-            If (Handle = - 1) Then
+            If (Handle = -1) Then
                 Return False
             Else
                 Return [Function].Call(Of Boolean)(Hash.DOES_PARTICLE_FX_LOOPED_EXIST, Handle)
@@ -66,7 +66,7 @@ Public Class LoopedPTFX
     End Property
 
     Public Sub New(assetName As String, fxName As String, bone As String)
-        Handle = - 1
+        Handle = -1
         Me.AssetName = assetName
         Me.FXName = fxName
         Me.Bone = bone
@@ -84,7 +84,7 @@ Public Class LoopedPTFX
     Public Sub Start(entity As Entity, scale As Single, offset As Vector3, rotation As Vector3, bone As Bone?)
         ' When an effect is already tracked, the call is ignored, so repeated calls do not stack
         ' effects.
-        If (Handle = - 1) Then
+        If (Handle = -1) Then
             ' This must come directly before the start call, because it applies only to the next
             ' call.
             [Function].Call(Hash._SET_PTFX_ASSET_NEXT_CALL, AssetName)
@@ -104,7 +104,7 @@ Public Class LoopedPTFX
     End Sub
 
     Public Sub Start(position As Vector3, scale As Single, rotation As Vector3)
-        If (Handle = - 1) Then
+        If (Handle = -1) Then
             [Function].Call(Hash._SET_PTFX_ASSET_NEXT_CALL, AssetName)
 
             Handle = [Function].Call(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_AT_COORD, FXName, position.X, position.Y, position.Z, rotation.X, rotation.Y, rotation.Z, scale, 0, 0, 0, 0)
@@ -121,20 +121,20 @@ Public Class LoopedPTFX
     End Sub
 
     Public Sub Remove()
-        If (Handle <> - 1) Then
+        If (Handle <> -1) Then
             [Function].Call(Hash.STOP_PARTICLE_FX_LOOPED, Handle, 0)
 
-            Handle = - 1
+            Handle = -1
         End If
     End Sub
 
     Public Sub Remove(position As Vector3, radius As Single)
-        If (Handle <> - 1) Then
+        If (Handle <> -1) Then
             ' This clears every effect within the radius, not only this one, and then forgets the
             ' handle.
             [Function].Call(Hash.REMOVE_PARTICLE_FX_IN_RANGE, position.X, position.Y, position.Z, radius)
 
-            Handle = - 1
+            Handle = -1
         End If
     End Sub
 
